@@ -94,14 +94,14 @@ Public Class QueryBroker
         WbstkTab.Insert()
         With WbstkTab(0)
             .SetValue("SIGN", "I")
-            .SetValue("OPTION", "EQ")
+            .SetValue("OPTION", "BT")
             .SetValue("OVERALL_STATUS_GOODS_MOVEM_LOW", "A")
             .SetValue("OVERALL_STATUS_GOODS_MOVE_HIGH", "B")
         End With
         VkOrgTab.Insert()
         With VkOrgTab(0)
             .SetValue("SIGN", "I")
-            .SetValue("OPTION", "EQ")
+            .SetValue("OPTION", "BT")
             .SetValue("SALESORG_LOW", "4000")
             .SetValue("SALESORG_HIGH", "8000")
         End With
@@ -464,7 +464,10 @@ Public Class QueryBroker
                 'End Of Order Details
 
                 .Invoke(_ecc)
-                ' RETURN is not read here; success is reported whenever Invoke does not throw.
+                ' An error row in RETURN means the delivery was not changed.
+                If RetTab.Any(Function(r) r.GetValue("TYPE").ToString() = "E") Then
+                    Return "E~Entry not Update in SAP."
+                End If
                 Return "S~"
 
             End With
@@ -946,10 +949,9 @@ Public Class QueryBroker
                     .SetValue("Stge_LOC", "TK01")
                     .SetValue("Batch", p.BATCH)
 
-                    ' Nothing as the provider means the current culture, and "/" in the pattern
-                    ' matches that culture's date separator. A value that does not parse makes the
-                    ' whole call return "E~".
-                    .SetValue("EXPIRYDATE", DateTime.ParseExact(D1, "dd/MM/yyyy", Nothing))
+                    ' Read with the invariant culture, so the server's culture and calendar do not
+                    ' change the date. A value that does not parse makes the whole call return "E~".
+                    .SetValue("EXPIRYDATE", DateTime.ParseExact(D1, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
                     ' Movement type 101 with indicator B posts a receipt against the PO item.
                     .SetValue("MOVE_TYPE", "101")
                     .SetValue("MVT_IND", "B")
@@ -997,22 +999,25 @@ Public Class QueryBroker
             ' see a posting made in another one. WAIT, set just above, makes the commit return
             ' only after the update has finished.
             SAP.Middleware.Connector.RfcSessionManager.BeginContext(_ecc)
-            RfcFunc1.Invoke(_ecc)
-            ' Any RETURN row is treated as failure, warnings included: its messages go to Rdt and
-            ' the commit is skipped.
-            If it.RowCount > 0 Then
-                For j As Integer = 0 To it.RowCount - 1
-                    Rdt.Rows.Add()
-                    ' Rows(j) is the row just added only because Rdt started with no rows.
-                    Rdt.Rows(j).Item("Error") = it(j).GetValue("MESSAGE").ToString()
-                Next
-            Else
+            Try
+                RfcFunc1.Invoke(_ecc)
+                ' Any RETURN row is treated as failure, warnings included: its messages go to Rdt and
+                ' the commit is skipped.
+                If it.RowCount > 0 Then
+                    For j As Integer = 0 To it.RowCount - 1
+                        Rdt.Rows.Add()
+                        ' Rows(j) is the row just added only because Rdt started with no rows.
+                        Rdt.Rows(j).Item("Error") = it(j).GetValue("MESSAGE").ToString()
+                    Next
+                Else
 
-                bapicommit.Invoke(_ecc)
+                    bapicommit.Invoke(_ecc)
 
-            End If
-
-            SAP.Middleware.Connector.RfcSessionManager.EndContext(_ecc)
+                End If
+            Finally
+                ' Ends the session even when a call throws.
+                SAP.Middleware.Connector.RfcSessionManager.EndContext(_ecc)
+            End Try
 
             If Rdt.Rows.Count > 0 Then
                 Return "E~Entry not Update in SAP."
@@ -1124,14 +1129,14 @@ Public Class QueryBroker
         WbstkTab.Insert()
         With WbstkTab(0)
             .SetValue("SIGN", "I")
-            .SetValue("OPTION", "EQ")
+            .SetValue("OPTION", "BT")
             .SetValue("OVERALL_STATUS_GOODS_MOVEM_LOW", "A")
             .SetValue("OVERALL_STATUS_GOODS_MOVE_HIGH", "B")
         End With
         VkOrgTab.Insert()
         With VkOrgTab(0)
             .SetValue("SIGN", "I")
-            .SetValue("OPTION", "EQ")
+            .SetValue("OPTION", "BT")
             .SetValue("SALESORG_LOW", "4000")
             .SetValue("SALESORG_HIGH", "8000")
         End With

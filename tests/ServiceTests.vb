@@ -14,7 +14,8 @@ Public Class ServiceTests
     Public Sub GetOrderListsOutboundItemsStillToPick()
         Dim rows = service.GetOrder().Rows.Cast(Of DataRow)().ToList()
 
-        Assert.Equal({"0080000001|000010", "0080000002|000010"}, rows.Select(Function(r) r("Delivery_No") & "|" & r("Batch")).OrderBy(Function(k) k))
+        ' 0080000003 has goods movement status B and 0080000004 sales org 5000, both inside the selection.
+        Assert.Equal({"0080000001|000010", "0080000002|000010", "0080000003|000010", "0080000004|000010"}, rows.Select(Function(r) r("Delivery_No") & "|" & r("Batch")).OrderBy(Function(k) k))
         Dim visco = rows.Single(Function(r) r("Delivery_No") = "0080000002")
         Assert.Equal({"VIS-050", "VISCO", "VIS-050", "4", "0", "4"},
                      {visco("Product_Code"), visco("Product_Description"), visco("Diopter"), visco("Total_Qty"), visco("Pick_Qty"), visco("Pending_Qty")})
@@ -57,13 +58,19 @@ Public Class ServiceTests
 
         Assert.Equal("S~", result)
         Assert.Equal(before - 1, PickQuantity("0084000001", "000010"))
+
+        ' The delivery has no item 000090: the delivery change answers in RETURN and changes nothing.
+        Assert.Equal("E~Entry not Update in SAP.", service.SyncOrderItemsalesreturn(Scans({"0084000001", "000090", "IOL-215", "B2601", "1", ""}), NewTable("Rdt")))
+        Assert.Equal(before - 1, PickQuantity("0084000001", "000010"))
     End Sub
 
     <Fact>
     Public Sub GetSalesReturnListsReturnDeliveryItems()
         Dim rows = service.GetSalesReturn().Rows.Cast(Of DataRow)().ToList()
 
-        Dim item = Assert.Single(rows)
+        ' 0084000002 has goods movement status B and 0084000003 sales org 6000, both inside the selection.
+        Assert.Equal({"0084000001", "0084000002", "0084000003"}, rows.Select(Function(r) CStr(r("Delivery_No"))).OrderBy(Function(k) k))
+        Dim item = rows.Single(Function(r) r("Delivery_No") = "0084000001")
         Assert.Equal({"0084000001", "IOL-215", "2", "1"}, {item("Delivery_No"), item("Product_Code"), item("Total_Qty"), item("Pending_Qty")})
     End Sub
 
@@ -80,9 +87,13 @@ Public Class ServiceTests
     Public Sub SyncPOPostsReceiptSeenByLaterGetIPODetails()
         Assert.Equal("S~", service.GetIPODetails("4000", "4300", "", "ZPIT"))
         Dim rdt = NewTable("Rdt")
+        ' A culture with another calendar (Umm al-Qura here) must not change how EXPIRY is read.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ar-SA")
 
         Dim result = service.SyncPO("ZPIT", Receipt({"4500000005", "00010", "0180000005", "000010", "2027-02", "Y", "SN50001"},
                                                     {"4500000005", "00010", "0180000005", "000010", "2027-02", "Y", "SN50002"}), rdt)
+        Threading.Thread.CurrentThread.CurrentCulture = culture
 
         Assert.Equal("S~", result)
         Assert.Equal("E~Data Not Found.", service.GetIPODetails("4000", "4300", "X", "ZPIT"))

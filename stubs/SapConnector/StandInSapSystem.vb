@@ -29,7 +29,9 @@ Friend NotInheritable Class StandInSapSystem
             Select Case f.Name
                 Case "BAPI_DELIVERY_GETLIST"
                     Fill(f, "ET_DELIVERY_ITEM", Rows("DELIVERY_ITEM").Where(
-                         Function(r) InRange(f, "IT_VBTYP", "SD_DOC_CAT_LOW", r("VBTYP")) AndAlso InRange(f, "IT_WERKS", "PLANT_LOW", r("WERKS"))))
+                         Function(r) InRange(f, "IT_VBTYP", "SD_DOC_CAT_LOW", r("VBTYP")) AndAlso InRange(f, "IT_WERKS", "PLANT_LOW", r("WERKS")) AndAlso
+                             InRange(f, "IT_WBSTK", "OVERALL_STATUS_GOODS_MOVEM_LOW", r("WBSTK"), "OVERALL_STATUS_GOODS_MOVE_HIGH") AndAlso
+                             InRange(f, "IT_VKORG", "SALESORG_LOW", r("VKORG"), "SALESORG_HIGH")))
                 Case "ZRV_DELIVERY_PICK_VIEW"
                     Fill(f, "VBLKP_TAB", Rows("DELIVERY_ITEM", "VBELN", Import(f, "VBELN"), "POSNR", Import(f, "IF_POSNR"), "WERKS", Import(f, "WERKS")))
                 Case "BAPI_MATERIAL_AVAILABILITY"
@@ -135,8 +137,11 @@ Friend NotInheritable Class StandInSapSystem
             Function(r) Enumerable.Range(0, columnValues.Length \ 2).All(Function(i) Text(r(CStr(columnValues(2 * i)))) = Text(columnValues(2 * i + 1))))
     End Function
 
-    Private Shared Function InRange(f As RfcFunction, rangeTable As String, field As String, value As Object) As Boolean
-        Return Table(f, rangeTable).Rows.Any(Function(r) Text(r.GetValue(field)) = Text(value))
+    ''' <summary>Whether a row of the range table takes the value: OPTION BT from low to high, any other equal to low.</summary>
+    Private Shared Function InRange(f As RfcFunction, rangeTable As String, low As String, value As Object, Optional high As String = Nothing) As Boolean
+        Return Table(f, rangeTable).Rows.Any(Function(r) If(Text(r.GetValue("OPTION")) = "BT",
+            String.CompareOrdinal(Text(value), Text(r.GetValue(low))) >= 0 AndAlso String.CompareOrdinal(Text(value), Text(r.GetValue(high))) <= 0,
+            Text(r.GetValue(low)) = Text(value)))
     End Function
 
     Private Shared Sub Fill(f As RfcFunction, tableName As String, source As IEnumerable(Of DataRow))
