@@ -82,11 +82,8 @@ Friend NotInheritable Class StandInSapSystem
         Dim delivery = Import(f, "DELIVERY")
         Dim items = Rows("DELIVERY_ITEM", "VBELN", delivery).ToList()
         Dim lines = Table(f, "ITEM_DATA").Rows
-        If items.Count = 0 Then
-            AddRow(ret, "TYPE", "E", "MESSAGE", "Delivery " & delivery & " has no items.")
-        End If
         For Each line In lines
-            If items.Count > 0 AndAlso Not items.Any(Function(i) Text(i("POSNR")) = Text(line.GetValue("DELIV_ITEM"))) Then
+            If Not items.Any(Function(i) Text(i("POSNR")) = Text(line.GetValue("DELIV_ITEM"))) Then
                 AddRow(ret, "TYPE", "E", "MESSAGE", "Delivery " & delivery & " has no item " & Text(line.GetValue("DELIV_ITEM")) & ".")
             End If
         Next
