@@ -54,7 +54,7 @@ Public Class QueryBroker
     ''' </summary>
     Public Function GetOrder() As DataTable
         ConnectSAP()
-        Dim function2 As IRfcFunction
+        Dim FunctionPickView As IRfcFunction
         Dim Itamtab As IRfcTable
         Dim Hdrtab As IRfcStructure
         Dim VbTypTab As IRfcTable
@@ -126,19 +126,19 @@ Public Class QueryBroker
                 Min_Scan = 0
                 ' Created fresh for each item so that VBLKP_TAB starts empty and no rows carry
                 ' over from the previous item.
-                function2 = _ecc.Repository.CreateFunction("ZRV_DELIVERY_PICK_VIEW")
+                FunctionPickView = _ecc.Repository.CreateFunction("ZRV_DELIVERY_PICK_VIEW")
 
-                Dim table3 As IRfcTable = function2.GetTable("VBLKP_TAB")
-                With function2
+                Dim PickTab As IRfcTable = FunctionPickView.GetTable("VBLKP_TAB")
+                With FunctionPickView
                     .SetValue("VBELN", Itamtab(a).GetValue("VBELN"))
                     .SetValue("IF_POSNR", Itamtab(a).GetValue("POSNR"))
                     .SetValue("WERKS", Itamtab(a).GetValue("WERKS"))
                 End With
-                function2.Invoke(_ecc)
-                If table3.RowCount > 0 Then
+                FunctionPickView.Invoke(_ecc)
+                If PickTab.RowCount > 0 Then
                     ' Only the first VBLKP_TAB row is read. With no rows, Min_Scan stays 0 and the
                     ' item is left out below.
-                    Min_Scan = CDec(table3(0).GetValue("KOMNG").ToString())
+                    Min_Scan = CDec(PickTab(0).GetValue("KOMNG").ToString())
                 End If
                 ' An item is listed only when both its delivery quantity and its pick quantity are
                 ' above zero. For example, LFIMG 10 with KOMNG 0 gives no row.
@@ -206,15 +206,15 @@ Public Class QueryBroker
 
             'End Of Order Details
 
-            Dim function1 As IRfcFunction
+            Dim FunctionAvailability As IRfcFunction
 
             ' Every group is checked before anything is posted, so the caller gets the full list
             ' of shortages in one pass.
             For Each spot In OrderDetails
 
-                function1 = _ecc.Repository.CreateFunction("BAPI_MATERIAL_AVAILABILITY")
-                Dim table3 As IRfcTable = function1.GetTable("WMDVEX")
-                With function1
+                FunctionAvailability = _ecc.Repository.CreateFunction("BAPI_MATERIAL_AVAILABILITY")
+                Dim StockTab As IRfcTable = FunctionAvailability.GetTable("WMDVEX")
+                With FunctionAvailability
                     .SetValue("PLANT", Plant)
                     .SetValue("MATERIAL", spot.Material)
                     .SetValue("UNIT", Unit)
@@ -222,13 +222,13 @@ Public Class QueryBroker
                     .SetValue("STGE_LOC", "TK01")
                     .SetValue("BATCH", spot.Batch)
                 End With
-                function1.Invoke(_ecc)
+                FunctionAvailability.Invoke(_ecc)
 
                 ' Only the first WMDVEX row is compared, and no row at all counts as no stock. The
                 ' Batch value goes into the SerialNo column of the error row.
-                If table3.RowCount > 0 Then
+                If StockTab.RowCount > 0 Then
                     'Compare Total_QTY With Avl_Stock
-                    If CDec(table3(0).GetValue("COM_QTY").ToString()) < spot.Qty Then
+                    If CDec(StockTab(0).GetValue("COM_QTY").ToString()) < spot.Qty Then
                         Rdt.Rows.Add()
                         With Rdt.Rows(Rdt.Rows.Count - 1)
                             .Item("Mcode") = spot.Material
@@ -490,7 +490,7 @@ Public Class QueryBroker
         Dim FuncPoHistorty As IRfcFunction
         Dim FunctionSAPEQUIPMENT As IRfcFunction
         Dim PoItmTab As IRfcTable
-        Dim PoHisTab As IRfcTable
+        Dim PoConfTab As IRfcTable
         Dim SystemStatusTab As IRfcTable
 
         Dim dt As New DataTable()
@@ -523,8 +523,8 @@ Public Class QueryBroker
 
         FunctionPOList.Invoke(_ecc)
         FuncPoHistorty = _ecc.Repository.CreateFunction("BAPI_PO_GETDETAIL")
-        PoHisTab = FuncPoHistorty.GetTable("PO_ITEM_CONFIRMATIONS")
-        Dim PoHistabs As IRfcTable = FuncPoHistorty.GetTable("PO_ITEM_HISTORY_TOTALS")
+        PoConfTab = FuncPoHistorty.GetTable("PO_ITEM_CONFIRMATIONS")
+        Dim PoHisTab As IRfcTable = FuncPoHistorty.GetTable("PO_ITEM_HISTORY_TOTALS")
 
         ' Created once and reused for every serial. SystemStatusTab is read again after each
         ' Invoke.
@@ -557,32 +557,32 @@ Public Class QueryBroker
 
                         End If
 
-                        If PoHisTab.RowCount > 0 Then
+                        If PoConfTab.RowCount > 0 Then
 
                             ' Keeps confirmations for this PO item that have a positive quantity;
                             ' each one names an inbound delivery item.
-                            Dim it2 = (From R As IRfcStructure In PoHisTab Where CInt(R.GetValue("QUANTITY")) > 0 And R.GetValue("PO_ITEM") = PoItmTab(POItemIndex).GetValue("PO_ITEM") Select New With {
+                            Dim Confirmations = (From R As IRfcStructure In PoConfTab Where CInt(R.GetValue("QUANTITY")) > 0 And R.GetValue("PO_ITEM") = PoItmTab(POItemIndex).GetValue("PO_ITEM") Select New With {
                             .DELIV_NUMB = R.GetValue("DELIV_NUMB").ToString().Trim(),
                             .DELIV_ITEM = R.GetValue("DELIV_ITEM").ToString().Trim(),
                             .QUANTITY = R.GetValue("QUANTITY").ToString()
                         }).ToList()
-                            For Each p In it2
+                            For Each p In Confirmations
 
-                                Dim zFunction As IRfcFunction = _ecc.Repository.CreateFunction("ZBAPI_EKES")
-                                Dim ICHTmp As IRfcTable = zFunction.GetTable("ZBAPI_EKES")
+                                Dim FunctionEkes As IRfcFunction = _ecc.Repository.CreateFunction("ZBAPI_EKES")
+                                Dim EkesTab As IRfcTable = FunctionEkes.GetTable("ZBAPI_EKES")
 
-                                With zFunction
+                                With FunctionEkes
                                     .SetValue("VBELN", p.DELIV_NUMB)
                                     .SetValue("VBELP", p.DELIV_ITEM)
                                 End With
 
-                                zFunction.Invoke(_ecc)
+                                FunctionEkes.Invoke(_ecc)
                                 ScanQty = 0
                                 ' Open quantity of the delivery item: for example, MENGE 10 with
                                 ' DABMG 4 gives 6. Only positive results go on. An empty
                                 ' ZBAPI_EKES table fails on row 0, which is outside the inner Try,
                                 ' so the exception leaves the method.
-                                ScanQty = ICHTmp(0).GetValue("MENGE") - ICHTmp(0).GetValue("DABMG")
+                                ScanQty = EkesTab(0).GetValue("MENGE") - EkesTab(0).GetValue("DABMG")
                                 If ScanQty > 0 Then
 
                                     Dim KEY_DATA As IRfcStructure
@@ -698,26 +698,26 @@ Public Class QueryBroker
 
                         End If
 
-                        If PoHisTab.RowCount > 0 Then
+                        If PoConfTab.RowCount > 0 Then
 
-                            Dim it2 = (From R As IRfcStructure In PoHisTab Where CInt(R.GetValue("QUANTITY")) > 0 And R.GetValue("PO_ITEM") = PoItmTab(POItemIndex).GetValue("PO_ITEM") Select New With {
+                            Dim Confirmations = (From R As IRfcStructure In PoConfTab Where CInt(R.GetValue("QUANTITY")) > 0 And R.GetValue("PO_ITEM") = PoItmTab(POItemIndex).GetValue("PO_ITEM") Select New With {
                             .DELIV_NUMB = R.GetValue("DELIV_NUMB").ToString().Trim(),
                             .DELIV_ITEM = R.GetValue("DELIV_ITEM").ToString().Trim(),
                             .QUANTITY = R.GetValue("QUANTITY").ToString()
                         }).ToList()
-                            For Each p In it2
+                            For Each p In Confirmations
 
-                                Dim zFunction As IRfcFunction = _ecc.Repository.CreateFunction("ZBAPI_EKES")
-                                Dim ICHTmp As IRfcTable = zFunction.GetTable("ZBAPI_EKES")
+                                Dim FunctionEkes As IRfcFunction = _ecc.Repository.CreateFunction("ZBAPI_EKES")
+                                Dim EkesTab As IRfcTable = FunctionEkes.GetTable("ZBAPI_EKES")
 
-                                With zFunction
+                                With FunctionEkes
                                     .SetValue("VBELN", p.DELIV_NUMB)
                                     .SetValue("VBELP", p.DELIV_ITEM)
                                 End With
 
-                                zFunction.Invoke(_ecc)
+                                FunctionEkes.Invoke(_ecc)
                                 ScanQty = 0
-                                ScanQty = ICHTmp(0).GetValue("MENGE") - ICHTmp(0).GetValue("DABMG")
+                                ScanQty = EkesTab(0).GetValue("MENGE") - EkesTab(0).GetValue("DABMG")
                                 If ScanQty > 0 Then
 
                                     Dim KEY_DATA As IRfcStructure
@@ -824,10 +824,10 @@ Public Class QueryBroker
 
                         End If
                         ScanQty = 0
-                        If PoHistabs.RowCount > 0 Then
+                        If PoHisTab.RowCount > 0 Then
 
                             ' Sums DELIV_QTY over the history rows of this PO item.
-                            ScanQty = (From R As IRfcStructure In PoHistabs Where R.GetValue("PO_ITEM") = PoItmTab(POItemIndex).GetValue("PO_ITEM") Select CInt(R.GetValue("DELIV_QTY"))).Sum
+                            ScanQty = (From R As IRfcStructure In PoHisTab Where R.GetValue("PO_ITEM") = PoItmTab(POItemIndex).GetValue("PO_ITEM") Select CInt(R.GetValue("DELIV_QTY"))).Sum
 
                         End If
 
@@ -874,8 +874,8 @@ Public Class QueryBroker
     Public Function SyncPO(ByVal DOC_TYPE As String, ByVal dt As DataTable, ByRef Rdt As DataTable) As String
         Dim RfcFunc1 As IRfcFunction
         Dim Itm As Integer = 0
-        Dim SerialNo As String = ""
-        Dim D1 As String = ""
+        Dim MatDocItm As String = ""
+        Dim ExpiryDate As String = ""
         Try
 
             ConnectSAP()
@@ -888,16 +888,16 @@ Public Class QueryBroker
 
             'Mapping Document data
 
-            Dim HdrTab0 As IRfcStructure = RfcFunc1.GetStructure("GOODSMVT_CODE")
+            Dim GmCodeTab As IRfcStructure = RfcFunc1.GetStructure("GOODSMVT_CODE")
 
             Dim HdrTab As IRfcStructure = RfcFunc1.GetStructure("GOODSMVT_HEADER")
 
             Dim ItmTab As IRfcTable = RfcFunc1.GetTable("GOODSMVT_ITEM")
             Dim SrilTab As IRfcTable = RfcFunc1.GetTable("GOODSMVT_SERIALNUMBER")
-            Dim it As IRfcTable = RfcFunc1.GetTable("RETURN")
+            Dim RetTab As IRfcTable = RfcFunc1.GetTable("RETURN")
 
             ' GM_CODE 01 is the goods movement code for a receipt against a purchase order.
-            With HdrTab0
+            With GmCodeTab
                 .SetValue("GM_CODE", "01")
             End With
 
@@ -928,17 +928,17 @@ Public Class QueryBroker
                 'Item Data
                 Dim pdtListSerial As List(Of Object)
 
-                Dim nrw As Integer
+                Dim LastDay As Integer
 
                 If DOC_TYPE = "ZPIT" Then
                     ' For ZPIT, EXPIRY must hold a four-digit year at positions 0 to 3 and the
                     ' month from position 5 to the end. It is turned into the last day of that
                     ' month; a 30-day month gives day 30. Other types must already send
                     ' dd/MM/yyyy.
-                    nrw = DateTime.DaysInMonth(p.EXPIRY.ToString().Substring(0, 4), p.EXPIRY.ToString().Substring(5))
-                    D1 = nrw.ToString().PadLeft(2, "0") & "/" & p.EXPIRY.ToString().Substring(5) & "/" & p.EXPIRY.ToString().Substring(0, 4)
+                    LastDay = DateTime.DaysInMonth(p.EXPIRY.ToString().Substring(0, 4), p.EXPIRY.ToString().Substring(5))
+                    ExpiryDate = LastDay.ToString().PadLeft(2, "0") & "/" & p.EXPIRY.ToString().Substring(5) & "/" & p.EXPIRY.ToString().Substring(0, 4)
                 Else
-                    D1 = CStr(p.EXPIRY)
+                    ExpiryDate = CStr(p.EXPIRY)
                 End If
                 ItmTab.Insert()
 
@@ -951,7 +951,7 @@ Public Class QueryBroker
 
                     ' Read with the invariant culture, so the server's culture and calendar do not
                     ' change the date. A value that does not parse makes the whole call return "E~".
-                    .SetValue("EXPIRYDATE", DateTime.ParseExact(D1, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
+                    .SetValue("EXPIRYDATE", DateTime.ParseExact(ExpiryDate, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
                     ' Movement type 101 with indicator B posts a receipt against the PO item.
                     .SetValue("MOVE_TYPE", "101")
                     .SetValue("MVT_IND", "B")
@@ -969,7 +969,7 @@ Public Class QueryBroker
 
                 ' Serials are sent only for ZPIT lines flagged Y.
                 If DOC_TYPE = "ZPIT" And p.Flag = "Y" Then
-                    SerialNo = Itm.ToString().PadLeft(4, "0")
+                    MatDocItm = Itm.ToString().PadLeft(4, "0")
 
                     pdtListSerial = (From DR As DataRow In dt.Rows _
                     Where DR("PO_NO") = p.PO_NO And DR("MCODE") = p.MCODE And DR("BATCH") = p.BATCH And DR("EXPIRY") = p.EXPIRY And DR("POITEM") = p.POITEM And DR("PLANT") = p.PLANT And DR("DELIVERYNO") = p.DELIVERYNO And DR("DELITEMNO") = p.DELITEMNO _
@@ -984,7 +984,7 @@ Public Class QueryBroker
                                 ' MATDOC_ITM ties each serial to its goods-movement line. The
                                 ' countdown in Itm is tied to lines being written at index 0, so
                                 ' change both together.
-                                .SetValue("MATDOC_ITM", SerialNo)
+                                .SetValue("MATDOC_ITM", MatDocItm)
                             End With
                         Next
                     End If
@@ -1003,11 +1003,11 @@ Public Class QueryBroker
                 RfcFunc1.Invoke(_ecc)
                 ' Any RETURN row is treated as failure, warnings included: its messages go to Rdt and
                 ' the commit is skipped.
-                If it.RowCount > 0 Then
-                    For j As Integer = 0 To it.RowCount - 1
+                If RetTab.RowCount > 0 Then
+                    For j As Integer = 0 To RetTab.RowCount - 1
                         Rdt.Rows.Add()
                         ' Rows(j) is the row just added only because Rdt started with no rows.
-                        Rdt.Rows(j).Item("Error") = it(j).GetValue("MESSAGE").ToString()
+                        Rdt.Rows(j).Item("Error") = RetTab(j).GetValue("MESSAGE").ToString()
                     Next
                 Else
 
@@ -1036,7 +1036,7 @@ Public Class QueryBroker
     ''' one Error row per failing input row.
     ''' </summary>
     Public Function Physical(ByVal dt As DataTable, ByRef Rdt As DataTable) As String
-        Dim HdrTab As IRfcStructure
+        Dim RetStruct As IRfcStructure
         Dim RfcFunc1 As IRfcFunction
 
         Try
@@ -1048,7 +1048,7 @@ Public Class QueryBroker
 
             'Mapping Document data
 
-            HdrTab = RfcFunc1.GetStructure("RETURN")
+            RetStruct = RfcFunc1.GetStructure("RETURN")
 
             ' RETURN is read after each call. The same function object is reused, so every input
             ' parameter is set again for each row.
@@ -1064,11 +1064,11 @@ Public Class QueryBroker
                     .SetValue("I_ZSYST", Now.Hour.ToString().PadLeft(2, "0") & ":" & Now.Minute.ToString().PadLeft(2, "0") & ":" & Now.Second.ToString().PadLeft(2, "0"))
                 End With
                 RfcFunc1.Invoke(_ecc)
-                If HdrTab.ElementCount > 0 Then
+                If RetStruct.ElementCount > 0 Then
                     ' Any non-empty MESSAGE counts as an error, whatever its type.
-                    If Not HdrTab("MESSAGE").GetValue().ToString() = "" Then
+                    If Not RetStruct("MESSAGE").GetValue().ToString() = "" Then
                         Rdt.Rows.Add()
-                        Rdt.Rows(Rdt.Rows.Count - 1)("Error") = HdrTab("MESSAGE").GetValue().ToString()
+                        Rdt.Rows(Rdt.Rows.Count - 1)("Error") = RetStruct("MESSAGE").GetValue().ToString()
                     End If
                 End If
             Next
