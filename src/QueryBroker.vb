@@ -23,8 +23,8 @@ Public Class QueryBroker
     ''' </summary>
     Dim Unit As String = "NOS"
     ''' <summary>
-    ''' Used only by the stock check in SyncOrderItem. GetIPODetails has a parameter with the same
-    ''' name, which hides this field there.
+    ''' The plant that GetOrder and GetSalesReturn select and the stock check in SyncOrderItem uses.
+    ''' GetIPODetails has a parameter with the same name, which hides this field there.
     ''' </summary>
     Dim Plant As String = "4100"
 
@@ -109,7 +109,7 @@ Public Class QueryBroker
         With WerksTab(0)
             .SetValue("SIGN", "I")
             .SetValue("OPTION", "EQ")
-            .SetValue("PLANT_LOW", "4100")
+            .SetValue("PLANT_LOW", Plant)
         End With
 
         ' Sets every field of IS_DLV_DATA_CONTROL to "X" so the output tables are filled,
@@ -1144,7 +1144,7 @@ Public Class QueryBroker
         With WerksTab(0)
             .SetValue("SIGN", "I")
             .SetValue("OPTION", "EQ")
-            .SetValue("PLANT_LOW", "4100")
+            .SetValue("PLANT_LOW", Plant)
         End With
 
         For i As Integer = 0 To Hdrtab.ElementCount - 1
