@@ -62,7 +62,6 @@ Public Class QueryBroker
         Dim WerksTab As IRfcTable
         Dim VkOrgTab As IRfcTable
         Dim Min_Scan As Decimal = 0.0
-        Dim Del_No As String
 
         Dim FunctionDeliveryList As IRfcFunction
         FunctionDeliveryList = _ecc.Repository.CreateFunction("BAPI_DELIVERY_GETLIST")
@@ -118,7 +117,6 @@ Public Class QueryBroker
             Hdrtab(i).SetValue("X")
         Next
 
-        Del_No = ""
         FunctionDeliveryList.Invoke(_ecc)
         If Itamtab.RowCount > 0 Then
             For a As Integer = 0 To Itamtab.RowCount - 1
@@ -317,12 +315,12 @@ Public Class QueryBroker
                     If Not SerList Is Nothing AndAlso SerList.Count > 0 Then
                         For i2 As Integer = SerList.Count - 1 To 0 Step -1
 
-                            If Not SerList(i2).ToString() = "" Then
+                            If Not SerList(i2) = "" Then
                                 SrilTab.Insert()
                                 With SrilTab(0)
                                     .SetValue("DELIV_NUMB", OrderDetails(j).Order)
                                     .SetValue("ITM_NUMBER", OrderDetails(j).Item)
-                                    .SetValue("SERIALNO", SerList(i2).ToString())
+                                    .SetValue("SERIALNO", SerList(i2))
                                     ' The batch value is sent as UII alongside each serial.
                                     .SetValue("UII", OrderDetails(j).Batch)
                                 End With
@@ -350,7 +348,7 @@ Public Class QueryBroker
             Return "S~"
 
         Catch ex As Exception
-            Return "E~" & ex.Message.ToString()
+            Return "E~" & ex.Message
         End Try
 
     End Function
@@ -446,12 +444,12 @@ Public Class QueryBroker
                     If Not SerList Is Nothing AndAlso SerList.Count > 0 Then
                         For i2 As Integer = SerList.Count - 1 To 0 Step -1
 
-                            If Not SerList(i2).ToString() = "" Then
+                            If Not SerList(i2) = "" Then
                                 SrilTab.Insert()
                                 With SrilTab(0)
                                     .SetValue("DELIV_NUMB", OrderDetails(j).Order)
                                     .SetValue("ITM_NUMBER", OrderDetails(j).Item)
-                                    .SetValue("SERIALNO", SerList(i2).ToString())
+                                    .SetValue("SERIALNO", SerList(i2))
                                     .SetValue("UII", OrderDetails(j).Batch)
                                 End With
 
@@ -473,7 +471,7 @@ Public Class QueryBroker
             End With
 
         Catch ex As Exception
-            Return "E~" & ex.Message.ToString()
+            Return "E~" & ex.Message
         End Try
 
     End Function
@@ -1025,7 +1023,7 @@ Public Class QueryBroker
             Return "S~"
 
         Catch ex As Exception
-            Return "E~" & ex.Message.ToString()
+            Return "E~" & ex.Message
         End Try
 
     End Function
@@ -1079,7 +1077,7 @@ Public Class QueryBroker
             Return "S~"
 
         Catch ex As Exception
-            Return "E~" & ex.Message.ToString()
+            Return "E~" & ex.Message
         End Try
     End Function
 
@@ -1097,7 +1095,6 @@ Public Class QueryBroker
         Dim WerksTab As IRfcTable
         Dim VkOrgTab As IRfcTable
         Dim Min_Scan As Decimal = 0.0
-        Dim Del_No As String
 
         Dim FunctionDeliveryList As IRfcFunction
         FunctionDeliveryList = _ecc.Repository.CreateFunction("BAPI_DELIVERY_GETLIST")
@@ -1151,7 +1148,6 @@ Public Class QueryBroker
             Hdrtab(i).SetValue("X")
         Next
 
-        Del_No = ""
         FunctionDeliveryList.Invoke(_ecc)
         If Itamtab.RowCount > 0 Then
             For a As Integer = 0 To Itamtab.RowCount - 1
